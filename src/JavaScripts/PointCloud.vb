@@ -1,0 +1,31 @@
+Namespace JavaScripts
+Public Class PointCloud
+    'PoViewerInterface
+    Public Const setHorizontalSchnitt As String = "PoViewerInterface.setHorizontalSchnitt({0},{1},{2});"
+    Public Const setHorizontalSchnittbox As String = "PoViewerInterface.setHorizontalSchnittbox({0},{1});"
+    Public Const setSchnittbox As String = "PoViewerInterface.setSchnittbox({0},{1},{2},{3},{4},{5},{6});"
+    Public Const setRoomsVisible As String = "PoViewerInterface.setRoomsVisible({0});"
+    Public Const loadRoom As String = "PoViewerInterface.loadRoom({0},{1},{2},{3},{4});"
+    Public Const removeAllRooms As String = "PoViewerInterface.removeAllRooms();"
+    Public Const addAnnotations As String = "PoViewerInterface.addAnnotations({0});"
+    Public Const removeAllAnnotations As String = "PoViewerInterface.removeAllAnnotations();"
+    Public Const addObjektAnnotations As String = "PoViewerInterface.addObjektAnnotations({0});"
+    Public Const removeObjektAnnotations As String = "PoViewerInterface.removeObjektAnnotations();"
+    Public Const setQuality As String = "PoViewerInterface.setQuality({0});"
+    Public Const startDistanceMeasurement As String = "PoViewerInterface.startDistanceMeasurement();"
+    Public Const deleteMeasurements As String = "PoViewerInterface.deleteMeasurements();"
+    Public Const setViewAngles As String = "PoViewerInterface.setViewAngles({0},{1});"
+    Public Const setGeometryColor As String = "PoViewerInterface.setGeometryColor({0},{1},{2},{3},{4});"
+    Public Const loadPointCloud As String = "PoViewerInterface.loadPointCloud({0});"
+    Public Const unloadPointCloud As String = "PoViewerInterface.unloadPointCloud({0});"
+    Public Const loadGeometry As String = "PoViewerInterface.loadGeometry({0});"
+    Public Const unloadGeometry As String = "PoViewerInterface.unloadGeometry({0});"
+    Public Const setViewPosition As String = "PoViewerInterface.setViewPosition({0},{1},{2});"
+    Public Const startObjectPlacement As String = "PoViewerInterface.startObjectPlacement({0});"
+    Public Const placeObjectAt As String = "PoViewerInterface.placeObjectAt({0},{1},{2},{3},{4});"
+    Public Const stopObjectPlacement As String = "PoViewerInterface.stopObjectPlacement();"
+    Public Const updateGeometryZ As String = "PoViewerInterface.updateGeometryZ({0},{1});"
+    Public Const removeGeometry As String = "PoViewerInterface.removeGeometry({0});"
+    Public Const removeObjects As String = "PoViewerInterface.removeObjects();"
+End Class
+End Namespace

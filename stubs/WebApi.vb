@@ -63,14 +63,10 @@ Namespace TORTERIO.BLL.WebApiBase
 
     Public Class TORTERIOWebRequest
         Public ReadOnly Property Uri As Uri
-        Public ReadOnly Property Headers As NameValueCollection
-        Public ReadOnly Property RequestType As WebFunction.RequestTypes
         Public Property ApiMethod As MethodInfo
 
         Public Sub New(uri As Uri, headers As NameValueCollection, requestType As WebFunction.RequestTypes)
             Me.Uri = uri
-            Me.Headers = headers
-            Me.RequestType = requestType
         End Sub
 
         ''' <summary>Finds the marked method of that name in a registered class of that name; Nothing when there is none.</summary>

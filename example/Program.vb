@@ -84,7 +84,7 @@ Public Module Program
     ''' <summary>As the browser: asks the factory for the request's handler and returns its resource handler; Nothing means default handling.</summary>
     Public Function Browse(method As String, url As String, Optional body As String = "") As ResourceHandler
         Dim request As New Request With {.Url = url, .Method = method}
-        If method = "POST" Then
+        If method = "POST" AndAlso body <> "" Then ' a POST without a body has no post data, as in the browser
             request.Headers("Content-Type") = "application/json"
             request.PostData = New PostData
             request.PostData.Elements.Add(New PostDataElement With {.Type = PostDataElementType.Bytes, .Bytes = Encoding.UTF8.GetBytes(body)})

@@ -152,6 +152,7 @@ Public Class RkvDesktopBridge
             vv.RKVIdSelectable = False
 
             versionadmin.ShowDialog(VersionsverwaltungWindowLock)
+            versionadmin.Dispose()
 
             Return True
         Else

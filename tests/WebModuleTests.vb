@@ -48,6 +48,7 @@ Public Class WebModuleTests
         Assert.Equal("""ACME""", Body(response))
         Assert.Equal("[{""ResourceKey"":""appTitle"",""ResourceValue"":""Space register""}]",
                      Body(Browse("POST", BaseUrl & "api/FMWebLayer/GetAllLocalizations", "{""language"":""en"",""company"":""OTHER""}")))
+        Assert.Equal("""ACME""", Body(Browse("POST", BaseUrl & "api/FMWebLayer/GetWebConfigProperty?key=RKVView_CompanyShortName")))
     End Sub
 
     <Fact>

@@ -109,6 +109,7 @@ Public Class CEFResourceHandler
                 End Using
             End Using
         Next
+        zipArchive.Dispose()
     End Sub
 
     Public Shared Sub ExtractZipFileToDirectory(ByVal zipFilePath As String)
@@ -128,6 +129,7 @@ Public Class CEFResourceHandler
                 entry.ExtractToFile(destinationPath, True)
             End If
         Next
+        zipArchive.Dispose()
     End Sub
 
     Public Function GetResourceRequestHandler(ByVal browserControl As IWebBrowser, ByVal browser As IBrowser, ByVal frame As IFrame, ByVal request As IRequest, ByVal isNavigation As Boolean, ByVal isDownload As Boolean, ByVal requestInitiator As String, ByRef disableDefaultHandling As Boolean) As IResourceRequestHandler Implements IResourceRequestHandlerFactory.GetResourceRequestHandler
@@ -142,6 +144,7 @@ Public Class CEFResourceHandler
                 If idx > -1 Then
                     requestedPath = requestedPath.Substring(0, idx)
                 End If
+                requestedPath = Uri.UnescapeDataString(requestedPath)
 
                 If requestedPath.StartsWith("/") Then requestedPath = requestedPath.Substring(1)
                 If requestedPath.Length = 0 Then
@@ -233,6 +236,7 @@ Public Class CEFResourceHandler
     Private Function LoadStaticFileFromFolder(ByVal url As String, ByVal folder As String) As CEFRequestHandler
         Dim url2 = url.Replace("/", "\")
         Dim filePath = Path.Combine(folder, url2)
+        Dim root = Path.GetFullPath(folder).TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
 
         Dim content As IO.Stream = Nothing
 
@@ -246,7 +250,7 @@ Public Class CEFResourceHandler
             content = TransformIndexHtml(clientversstring, indexhtml)
 
         Else
-            If File.Exists(filePath) Then
+            If File.Exists(filePath) AndAlso Path.GetFullPath(filePath).StartsWith(root) Then
                 content = New MemoryStream(File.ReadAllBytes(filePath))
             End If
         End If
@@ -344,7 +348,7 @@ Public Class CEFResourceHandler
                     Dim postbody As Dictionary(Of String, Object)
                     If reqType = BLL.WebApiBase.WebFunction.RequestTypes.POST Then
                         Dim ms As New MemoryStream
-                        For Each element As IPostDataElement In request.PostData.Elements
+                        For Each element As IPostDataElement In If(request.PostData?.Elements, New List(Of IPostDataElement))
                             If element.Type = PostDataElementType.Bytes Then
                                 ms.Write(element.Bytes, 0, element.Bytes.Length)
                             ElseIf element.Type = PostDataElementType.File Then
@@ -354,7 +358,8 @@ Public Class CEFResourceHandler
                         Next
                         Dim content = New ByteArrayContent(ms.ToArray)
 
-                        content.Headers.Add("Content-Type", request.GetHeaderByName("Content-Type"))
+                        Dim contentType = request.GetHeaderByName("Content-Type")
+                        If Not String.IsNullOrEmpty(contentType) Then content.Headers.Add("Content-Type", contentType)
                         postbody = WebApi.WebApiRuntime.GetPostBody(req, content)
 
                     Else

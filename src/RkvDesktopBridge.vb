@@ -115,17 +115,17 @@ Public Class RkvDesktopBridge
         Dim liegIDs() As String = ObjectKeyProvider.GetLiegIds_FromROOMs_Arr
 
         If liegIDs IsNot Nothing AndAlso liegIDs.Length > 0 AndAlso liegIDs(0) <> String.Empty Then
-            Dim curll As ISecurityProvider = PlugInManager.Instance.SecurityProvider
+            Dim securityProvider As ISecurityProvider = PlugInManager.Instance.SecurityProvider
 
             ' Only the first property ID opens the manager, while permissions below are checked
             ' against all of them.
-            Dim versionadmin As New FVersionAdmin(m_ds, bereichID, liegIDs(0), curll.CurrentUser.ID, New Integer() {bereichID})
-            Dim vv As IFMVersionView = versionadmin.VersionAdmin
+            Dim versionadmin As New FVersionAdmin(m_ds, bereichID, liegIDs(0), securityProvider.CurrentUser.ID, New Integer() {bereichID})
+            Dim versionView As IFMVersionView = versionadmin.VersionAdmin
 
             Dim planungPolicyName As String = ""
             Dim versionPolicyName As String = ""
-            Dim invSecPol As ISecurityPolicy
-            Dim invSecPolVersionMGMT As ISecurityPolicy
+            Dim planungPolicy As ISecurityPolicy
+            Dim versionPolicy As ISecurityPolicy
             ' Only area IDs 3, 4 and 5 have policy names; any other ID leaves both names empty.
             Select Case bereichID
                 Case 3
@@ -138,18 +138,18 @@ Public Class RkvDesktopBridge
                     planungPolicyName = "Reinigungsmanagement_Planung"
                     versionPolicyName = "Reinigungsmanagement_Versionsverwaltung"
             End Select
-            invSecPol = curll.GetInheritedSecPolicyProjectDependend(planungPolicyName, liegIDs)
-            invSecPolVersionMGMT = curll.GetInheritedSecPolicyProjectDependend(versionPolicyName, liegIDs)
+            planungPolicy = securityProvider.GetInheritedSecPolicyProjectDependend(planungPolicyName, liegIDs)
+            versionPolicy = securityProvider.GetInheritedSecPolicyProjectDependend(versionPolicyName, liegIDs)
             ' New, delete, copy and edit need write access to either planning or version
             ' management.
-            vv.AllowNew = invSecPol.AllowWrite Or invSecPolVersionMGMT.AllowWrite
-            vv.AllowDelete = invSecPol.AllowWrite Or invSecPolVersionMGMT.AllowWrite
-            vv.AllowCopy = invSecPol.AllowWrite Or invSecPolVersionMGMT.AllowWrite
+            versionView.AllowNew = planungPolicy.AllowWrite Or versionPolicy.AllowWrite
+            versionView.AllowDelete = planungPolicy.AllowWrite Or versionPolicy.AllowWrite
+            versionView.AllowCopy = planungPolicy.AllowWrite Or versionPolicy.AllowWrite
             ' Baseline versions need write access to version management itself.
-            vv.AllowBestand = invSecPolVersionMGMT.AllowWrite
-            vv.AllowEdit = invSecPol.AllowWrite Or invSecPolVersionMGMT.AllowWrite
-            vv.BerIdSelectable = True
-            vv.RKVIdSelectable = False
+            versionView.AllowBestand = versionPolicy.AllowWrite
+            versionView.AllowEdit = planungPolicy.AllowWrite Or versionPolicy.AllowWrite
+            versionView.BerIdSelectable = True
+            versionView.RKVIdSelectable = False
 
             versionadmin.ShowDialog(VersionsverwaltungWindowLock)
             versionadmin.Dispose()

@@ -306,14 +306,14 @@ Public Class CEFResourceHandler
         Dim fullLanguage = url.Substring(start, url.LastIndexOf(PropertiesEnding) - start).Replace("_", "-").TrimStart("-"c)
 
 
-        Dim langauge = "de-AT"
+        Dim language = "de-AT"
         If fullLanguage = "en" Then
-            langauge = "en"
+            language = "en"
         End If
 
         Dim company = BLL.FMWebLayer.GetWebConfigProperty(m_ds, "RKVView_CompanyShortName", "")
 
-        Dim tbl = BLL.FMWebLayer.GetAllLocalizations(m_ds, langauge, company)
+        Dim tbl = BLL.FMWebLayer.GetAllLocalizations(m_ds, language, company)
 
         If tbl?.Rows?.Count > 0 Then
             Dim content = New MemoryStream
@@ -456,14 +456,14 @@ Public Class CEFResourceHandler
         ret.StatusCode = 500
         ret.StatusText = HttpStatusCode.InternalServerError.ToString
         ret.AutoDisposeStream = True
-        Dim exx = ex
-        If ex.InnerException IsNot Nothing Then exx = ex.InnerException
+        Dim cause = ex
+        If ex.InnerException IsNot Nothing Then cause = ex.InnerException
 
-        LogHandler.LogError(GetType(CEFResourceHandler), "Fehler in der WebApi", exx)
+        LogHandler.LogError(GetType(CEFResourceHandler), "Fehler in der WebApi", cause)
 
         If BLL.FMWebLayer.GetWebConfigBoolean(m_ds, "RKVView_DebugMode", False) Then
             ret.MimeType = BLL.WebApiBase.WebApiConst.JsonContentType.MediaType
-            ret.Stream = New MemoryStream(BLL.WebApiBase.WebApiConst.UTF8Encoding.GetBytes(Newtonsoft.Json.JsonConvert.SerializeObject(exx)))
+            ret.Stream = New MemoryStream(BLL.WebApiBase.WebApiConst.UTF8Encoding.GetBytes(Newtonsoft.Json.JsonConvert.SerializeObject(cause)))
         End If
         Return New CEFRequestHandler(ret)
     End Function

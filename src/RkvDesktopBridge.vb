@@ -221,10 +221,10 @@ Public Class RkvDesktopBridge
     Public Class ModuleDialogEventArgs
         Inherits EventArgs
 
-        Private m_ShouldReload As Object = False
+        Private m_ShouldReload As Boolean = False
         Public Property ShouldReload As Boolean
             Get
-                Return CBool(m_ShouldReload)
+                Return m_ShouldReload
             End Get
             Set(value As Boolean)
                 ' Only true is stored, so once any handler asks for a reload, a later handler

@@ -211,8 +211,6 @@ Public Class CEFResourceHandler
 
     Private Function LoadStaticFileFromMemory(ByVal url As String) As CEFRequestHandler
 
-        Dim zipFilePath = Path.Combine(System.AppDomain.CurrentDomain.BaseDirectory, "RKVViewWeb.zip")
-
         Dim content As IO.Stream = Nothing
 
         If url = IndexFileName Then
@@ -234,8 +232,7 @@ Public Class CEFResourceHandler
     End Function
 
     Private Function LoadStaticFileFromFolder(ByVal url As String, ByVal folder As String) As CEFRequestHandler
-        Dim url2 = url.Replace("/", "\")
-        Dim filePath = Path.Combine(folder, url2)
+        Dim filePath = Path.Combine(folder, url.Replace("/", "\"))
         Dim root = Path.GetFullPath(folder).TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
 
         Dim content As IO.Stream = Nothing

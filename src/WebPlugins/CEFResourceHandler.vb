@@ -433,7 +433,7 @@ Public Class CEFResourceHandler
     Private Function ToCefResourceHandler(ByVal filename As String, ByVal content As Stream) As CEFRequestHandler
         Dim ret As New CefSharp.ResourceHandler("text/html", Nothing)
         ret.MimeType = BLL.MimeTypeMappings.GetMimeForFile(filename)
-        ret.StatusCode = 200
+        ret.StatusCode = CInt(HttpStatusCode.OK)
         ret.StatusText = "OK"
         ret.AutoDisposeStream = True
         ret.Stream = content
@@ -450,7 +450,7 @@ Public Class CEFResourceHandler
 
     Private Function GetErrorResponse(ByVal ex As Exception) As CEFRequestHandler
         Dim ret As New ResourceHandler("text/html", Nothing)
-        ret.StatusCode = 500
+        ret.StatusCode = CInt(HttpStatusCode.InternalServerError)
         ret.StatusText = HttpStatusCode.InternalServerError.ToString
         ret.AutoDisposeStream = True
         Dim cause = ex
